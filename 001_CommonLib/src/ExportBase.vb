@@ -129,7 +129,7 @@ Public Class ExportBase
         End Try
 
 
-        If ConvertStringoutput = "" Then
+        If ConvertStringoutput <> "" Then
             e.Result = True
         Else
             e.Result = "ConvertFile returned " & False.ToString

@@ -9,4 +9,6 @@ Public Interface IMyWindow
     Function IsMagicCopyEnabled() As Boolean
     Sub ResumeMagicCopyTimer()
     Sub TemporarilyStopMagicCopyTimer()
+    Sub Display()
+    Sub Close()
 End Interface

@@ -123,6 +123,8 @@ Partial Public Class Application
 
 		GlobalVariables.g_s_DBPassword = ""
 		BuildConnectionStrings()
+		Database.CreateDatabaseIfNotExists(GlobalVariables.g_con_string, GlobalVariables.g_s_Folder_Databases & "\GALNENEX.mdb", m_appInfo.ExeDir & "\GALNENEX.sql")
+		Database.CreateDatabaseIfNotExists(GlobalVariables.g_con_string_hosts, GlobalVariables.g_s_Folder_Databases & "\hosts.mdb", m_appInfo.ExeDir & "\hosts.sql")
 		GlobalVariables.ReadSettingsFromDatabase(False)
 
 		GlobalVariables.g_boSuppressAds = GlobalVariables.g_bo_Enable_Ads_Suppressor_From_Beginning

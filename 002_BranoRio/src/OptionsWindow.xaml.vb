@@ -2,7 +2,6 @@
 
 Imports System.Data
 Imports System.Data.OleDb
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input

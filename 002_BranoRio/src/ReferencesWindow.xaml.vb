@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Threading
 Imports CommonLib
 Imports System.Text
-Imports System.Windows
 
 ''' <summary>
 ''' Helper window that starts hidden and only hides when the user closes it. A real close happens

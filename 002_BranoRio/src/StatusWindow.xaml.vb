@@ -18,7 +18,7 @@ Public Class StatusWindow
         End Set
     End Property
 
-    Public Sub SetDimensions()
+    Public Sub SetDimensions() Implements IStatusWindow.SetDimensions
         ' Owner must be set first, or this throws. Example: an 800 x 600 owner gives a 400 x 300
         ' window; setting Width and Height also turns off SizeToContent.
         Me.Width = Owner.Width * 0.5
@@ -28,11 +28,11 @@ Public Class StatusWindow
         lblStatus.Content = strStatusText
     End Sub
 
-    Public Overloads Sub Show()
+    Public Overloads Sub Show() Implements IStatusWindow.Show
         MyBase.Show()
     End Sub
 
-    Public Overloads Sub Close()
+    Public Overloads Sub Close() Implements IStatusWindow.Close
         MyBase.Close()
     End Sub
 

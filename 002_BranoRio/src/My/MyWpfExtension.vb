@@ -65,11 +65,10 @@ Namespace My
             End Get
         End Property
         ''' <summary>
-        ''' Groups every Window type under My.Windows, routing creation and disposal through the two
-        ''' methods named here.
+        ''' Groups every Window type under My.Windows; each window property below creates and
+        ''' disposes its window through Create__Instance__ and Dispose__Instance__.
         ''' </summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         Friend NotInheritable Class MyWindows
             ''' <summary>
             ''' ThreadStatic fields are initialized only on the first thread, so this one is created

@@ -1,0 +1,1 @@
+The licence key is not valid (stand-in licence server: it accepts no key).

@@ -1,0 +1,1 @@
+This device is not currently activated (stand-in licence server: it activates no device).
