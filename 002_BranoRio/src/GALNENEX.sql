@@ -37,8 +37,9 @@ CREATE TABLE Options (
     sReservedField1 TEXT(255),
     sReservedField2 TEXT(255)
 );
+-- g_s_HotKeySymbol holds the hot key list index plus 8, so 'F8' selects F9, the first item.
 INSERT INTO Options (g_bo_DeleteCookies_At_The_End, g_bo_DeleteHistory_At_The_End, g_bo_DeleteTempFiles_At_The_End, g_bo_DisplayCleaningSummaryAtTheEnd, g_bo_Enable_Ads_Suppressor_From_Beginning, g_bo_Enable_DNT, g_bo_ParentalControlEnabled, g_bo_ReferencesQueryString, g_s_TabsOverloadStrategy, boDisplayTextDescriptionsUnderButtons, g_boToolTip_FontName, g_boToolTip_FontSize, g_s_HotKeySymbol, boReservedField1, boReservedField2, boReservedField3, sReservedField2)
-    VALUES (False, False, False, False, False, False, False, 'Google', 'Shrink', True, 'Courier', 12, 'F9', False, False, False, 'Classic');
+    VALUES (False, False, False, False, False, False, False, 'Google', 'Shrink', True, 'Courier', 12, 'F8', False, False, False, 'Classic');
 CREATE TABLE ReferencesSource (
     QueryID COUNTER PRIMARY KEY,
     [Name] TEXT(50),
