@@ -200,8 +200,8 @@ Public MustInherit Class ContextMenuBase
 
         Dim script As String
 
-        ' canUsePaste is true when the focused element is an input, textarea, iframe, or a div
-        ' whose contentEditable is set. It is false when nothing has focus.
+        ' canUsePaste is true when the focused element is an input, textarea, iframe, or an
+        ' editable div. It is false when nothing has focus.
         script = "function canUsePaste()" & vbCrLf
         script &= "{" & vbCrLf
         script = script & "   if ( document.activeElement == null)" & vbCrLf
@@ -215,7 +215,7 @@ Public MustInherit Class ContextMenuBase
         script = script & "       else if (s == ""iframe"")" & vbCrLf
         script = script & "           return true;" & vbCrLf
         script = script & "       else if ( s == ""div"")" & vbCrLf
-        script = script & "            if (document.activeElement.contentEditable) " & vbCrLf
+        script = script & "            if (document.activeElement.isContentEditable) " & vbCrLf
         script = script & "                return true;" & vbCrLf
         script = script & "   }" & vbCrLf
         script = script & "   return false;" & vbCrLf

@@ -426,42 +426,44 @@ Public Class ExportPageAsImage
       Dim bounds As System.Drawing.Rectangle = New System.Drawing.Rectangle(r.Left, r.Top, r.Right - r.Left, r.Bottom - r.Top)
       ' A zero-sized window makes the Bitmap constructor throw ArgumentException, which the outer
       ' Catch reports.
-      Dim img As New System.Drawing.Bitmap(bounds.Width, bounds.Height)
-      Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(img)
-      ' CopyFromScreen takes the pixels on screen, so a window overlapping the browser appears in
-      ' the image. The capture runs before the save dialog opens, so the dialog is not in the
-      ' shot.
-      g.CopyFromScreen(New System.Drawing.Point(bounds.Left, bounds.Top), System.Drawing.Point.Empty, img.Size)
+      Using img As New System.Drawing.Bitmap(bounds.Width, bounds.Height)
+        Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(img)
+          ' CopyFromScreen takes the pixels on screen, so a window overlapping the browser appears
+          ' in the image. The capture runs before the save dialog opens, so the dialog is not in
+          ' the shot.
+          g.CopyFromScreen(New System.Drawing.Point(bounds.Left, bounds.Top), System.Drawing.Point.Empty, img.Size)
+        End Using
 
-      Call PlaySound(m_exportManager.AppInfo.ExeDir + "\Shutter-01.wav")
+        Call PlaySound(m_exportManager.AppInfo.ExeDir + "\Shutter-01.wav")
 
-      Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog
-      saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".bmp"
-      saveFileDialog.DefaultExt = ".bmp"
-      saveFileDialog.InitialDirectory = g_s_Folder_My_Screenshots
-      saveFileDialog.Filter = "Bitmap files (*.bmp)|*.bmp"
-      Dim result As Boolean
+        Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog
+        saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".bmp"
+        saveFileDialog.DefaultExt = ".bmp"
+        saveFileDialog.InitialDirectory = g_s_Folder_My_Screenshots
+        saveFileDialog.Filter = "Bitmap files (*.bmp)|*.bmp"
+        Dim result As Boolean
 
-      Try
-        result = saveFileDialog.ShowDialog()
-      Catch ex As Exception
-        MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
-      End Try
+        Try
+          result = saveFileDialog.ShowDialog()
+        Catch ex As Exception
+          MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
+        End Try
 
-      ' strFileName is set even when the dialog is cancelled; the image is saved only when result
-      ' is True.
-      strFileName = saveFileDialog.FileName
+        ' strFileName is set even when the dialog is cancelled; the image is saved only when
+        ' result is True.
+        strFileName = saveFileDialog.FileName
 
-      If result = True Then
-        g_s_Folder_My_Screenshots = Path.GetDirectoryName(saveFileDialog.FileName)
-        img.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
-        MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
-               "Creating a screen-shot of the page")
-      Else
-        AfterExport()
-      End If
+        If result = True Then
+          g_s_Folder_My_Screenshots = Path.GetDirectoryName(saveFileDialog.FileName)
+          img.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
+          MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
+                 "Creating a screen-shot of the page")
+        Else
+          AfterExport()
+        End If
+      End Using
     Catch ex As Exception
-      MsgBox(ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.SystemModal + MsgBoxStyle.Question, "Exception")
+      MsgBox(ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "Exception")
     End Try
 
     ' Runs on every path: after a save, after a cancel (following AfterExport) and after an

@@ -97,7 +97,7 @@ Public Class ExportBase
         Dim strNew As String = "file:///"
         If strFile.StartsWith(strNew) Then
             strFile = strFile.Substring(strNew.Length)
-            strFile = strFile.Replace("%20", " ")
+            strFile = Uri.UnescapeDataString(strFile)
 
             theHTMLToRtf.Serial = serial
             theHTMLToRtf.OutputFormat = outputFormat
@@ -106,6 +106,7 @@ Public Class ExportBase
             Return ConvertHtmlFileToDocOrRTF
         End If
 
+        theHTMLToRtf.OutputFormat = outputFormat
         ConvertHtmlFileToDocOrRTF = theHTMLToRtf.ConvertFile(inputURL, outputFileName)
 
     End Function
@@ -249,7 +250,9 @@ Public Class ExportBase
         ElseIf e.Argument(0) = "ExportPageToHTML" Then ' saving page as HTML
             Try
                 Dim ex As Exception = Nothing
-                IO.File.WriteAllText(e.Argument(1), GetUrlSource(e.Argument(2), ex))
+                Dim strSource As String = GetUrlSource(e.Argument(2), ex)
+                If ex IsNot Nothing Then Throw ex
+                IO.File.WriteAllText(e.Argument(1), strSource)
             Catch ex As Exception
                 e.Result = "Error: " & ex.Message
                 Exit Sub

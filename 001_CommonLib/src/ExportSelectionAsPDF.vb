@@ -326,16 +326,18 @@ Public Class ExportSelectionAsPDF
                         ' 900, Top 50, Bottom 650 gives an 800 x 600 bitmap.
                         Win32.GetWindowRect(wv.Handle, wvRect)
                         Dim bounds As System.Drawing.Rectangle = New System.Drawing.Rectangle(wvRect.Left, wvRect.Top, wvRect.Right - wvRect.Left, wvRect.Bottom - wvRect.Top)
-                        Dim Bitmap As System.Drawing.Bitmap = New System.Drawing.Bitmap(bounds.Width, bounds.Height)
-                        Dim GraphicsObject As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(Bitmap)
-                        ' CopyFromScreen copies whatever is visible in that screen area, so
-                        ' anything covering the browser window is captured as well.
-                        GraphicsObject.CopyFromScreen(New System.Drawing.Point(bounds.Left, bounds.Top), System.Drawing.Point.Empty, Bitmap.Size)
-                        Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
+                        Using Bitmap As System.Drawing.Bitmap = New System.Drawing.Bitmap(bounds.Width, bounds.Height)
+                            Using GraphicsObject As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(Bitmap)
+                                ' CopyFromScreen copies whatever is visible in that screen area, so
+                                ' anything covering the browser window is captured as well.
+                                GraphicsObject.CopyFromScreen(New System.Drawing.Point(bounds.Left, bounds.Top), System.Drawing.Point.Empty, Bitmap.Size)
+                            End Using
+                            Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
+                        End Using
+                        MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Creating a screen-shot of the page")
                     Catch ex As Exception
-                        MsgBox(ex.Message, MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "Exception")
+                        MsgBox(ex.Message, MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical, "Exception")
                     End Try
-                    MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Creating a screen-shot of the page")
                     CompletedCallback()
                 End If
             End If

@@ -69,7 +69,9 @@ Public Class WebControlEx
     '_____________________________Private - Defined
 
     Private Sub AttachEvents(targetView As EO.WebBrowser.WebView)
-        AddHandler targetView.LoadCompleted, AddressOf WebView_LoadCompleted
+        If targetView Is Nothing = False Then
+            AddHandler targetView.LoadCompleted, AddressOf WebView_LoadCompleted
+        End If
     End Sub
 
     Private Sub DetachEvents(targetView As EO.WebBrowser.WebView)

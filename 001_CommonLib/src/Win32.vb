@@ -181,7 +181,7 @@ Public Module Win32
     <Runtime.InteropServices.DllImport("kernel32.dll")>
     Public Function CreatePipe(ByRef hReadPipe As IntPtr,
                                ByRef hWritePipe As IntPtr,
-                               pipeAttributes As SECURITY_ATTRIBUTES,
+                               ByRef pipeAttributes As SECURITY_ATTRIBUTES,
                                nSize As UInteger) As Boolean
     End Function
 
@@ -282,7 +282,7 @@ Public Module Win32
     Public Structure SecurityAttributes
         Public nLegnth As UInteger
         Public lpSecurityDescriptor As Int32
-        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.VariantBool)>
+        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)>
         Public bInheritHandle As Boolean
     End Structure
 

@@ -30,13 +30,13 @@ Public Class clsDB
          oleConn.Close()
 
       Catch ex As Exception
-         ' do nothing here
+         dt = Nothing
+         If oleConn IsNot Nothing Then oleConn.Close()
       Finally
 
       End Try
 
-      ' On failure this returns Nothing if the error preceded the table's creation, otherwise
-      ' whatever rows were loaded.
+      ' On failure this returns Nothing.
       Return dt
    End Function
 
@@ -63,7 +63,7 @@ Public Class clsDB
       Return iRet
    End Function
 
-   Public Function InsertWithHtPara(ByVal strSQL As String, Optional ByVal htPara As Hashtable = Nothing) As Integer
+   Public Function InsertWithHtPara(ByVal strSQL As String, Optional ByVal htPara As Specialized.OrderedDictionary = Nothing) As Integer
       Dim oleConn As OleDbConnection = Nothing
       Dim iRet As Integer = 0
 
@@ -74,8 +74,8 @@ Public Class clsDB
 
          If Not IsNothing(htPara) Then
             For Each de As DictionaryEntry In htPara
-               ' OLE DB binds parameters by position, so values follow Hashtable enumeration
-               ' order; each is sent as a string, and a Nothing value makes the call return 0.
+               ' OLE DB binds parameters by position, so values follow the order in which they
+               ' were added; each is sent as a string, and a Nothing value makes the call return 0.
                oleCmd.Parameters.AddWithValue(de.Key, de.Value.ToString)
             Next
 
@@ -143,11 +143,12 @@ Public Class clsDB
 
       Catch ex As Exception
          oleConn.Close()
+         iRet = -1
       Finally
 
       End Try
 
-      ' Returns 0 when the command fails, the same value as when no rows matched.
+      ' Returns -1 when the command fails and 0 when no rows matched.
       Return iRet
    End Function
 End Class

@@ -37,7 +37,7 @@ Public Class Database
 
     Public Shared Sub SetOptionsVariableValue(ByVal name As String, ByVal value As String)
         Dim db As New clsDB
-        Dim htPara As New Hashtable
+        Dim htPara As New Specialized.OrderedDictionary
         htPara.Add("@value", value)
         db.InsertWithHtPara("UPDATE Options SET " & name & " = ?;", htPara)
     End Sub
