@@ -178,7 +178,7 @@ Partial Public Class Application
 		Dim fileName As String = "UpdaterBranoRio.exe"
 		Dim bExists As Boolean = System.IO.File.Exists(fileName)
 		If Not bExists Then
-			bExists = DownloadFile("http://updates.example/files/UpdaterBranoRio.exe.txt", fileName)
+			bExists = DownloadFile("https://updates.example/files/UpdaterBranoRio.exe.txt", fileName)
 		End If
 		If Not bExists Then
 			m_appTools.MarkAsUpdated()
@@ -188,6 +188,7 @@ Partial Public Class Application
 		Dim bEnableUpdate As Boolean = False
 
 		If m_invisibleMode Then
+			bEnableUpdate = True
 		Else
 			Dim updatePrompt As New CustomMessageBox
 			updatePrompt.m_message = String.Format("A new version of {0} is avalable for downloading. Would you like to update it?", AppInfo.Name)

@@ -28,6 +28,7 @@ Partial Public Class CustomMessageBox
     Private m_btnNo As Button
 
     Private Sub Window_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
+        m_timer.Enabled = False
         m_event.Set()
     End Sub
 
@@ -196,6 +197,7 @@ Partial Public Class CustomMessageBox
     ''' title bar does the same.
     ''' </summary>
     Private Sub TimerElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        Me.Close()
+        m_timer.Enabled = False
+        Dispatcher.BeginInvoke(New System.Threading.ThreadStart(AddressOf Close))
     End Sub
 End Class

@@ -28,10 +28,11 @@ Partial Public Class GoogleTranslateWindow
         m_webControl.WebView.CustomUserAgent = GlobalVariables.g_userAgent
         AddHandler m_webControl.WebView.LoadCompleted, AddressOf WebView_LoadCompleted
         AddHandler m_webControl.WebView.NewWindow, AddressOf WebView_NewWindow
+        AddHandler m_webControl.WebView.LoadFailed, AddressOf WebView_LoadFailed
     End Sub
 
     Public Sub HearSouce()
-        Dim s As String = "document.getElementById(""gt-src-listen"").onclick += function(){alert(""hear source"");};" & vbCrLf
+        Dim s As String = "document.getElementById(""gt-src-listen"").addEventListener(""click"", function(){alert(""hear source"");});" & vbCrLf
         m_scriptCall = new EO.WebBrowser.ScriptCall(s, AddressOf HearSouceCallback)
         m_webControl.WebView.QueueScriptCall(m_scriptCall)
     End Sub
@@ -48,6 +49,7 @@ Partial Public Class GoogleTranslateWindow
             RestartTranslation(text, destLanguageTwoLetters, destLanguage, referencesWindow)
         Else
             m_translationIsInProgress = True
+            m_stopAttempts = False
             m_state = 0
             m_referencesWindow = referencesWindow
             ' destLanguageTwoLetters is appended without any encoding.
@@ -82,14 +84,14 @@ Partial Public Class GoogleTranslateWindow
 
     ''' <summary>
     ''' Checks every 200 ms. This thread keeps waiting for as long as m_translationIsInProgress
-    ''' stays True.
+    ''' stays True, then posts the new translation to the window's dispatcher.
     ''' </summary>
     Private Sub Translate2()
         While m_translationIsInProgress
             System.Threading.Thread.Sleep(200)
         End While
 
-        Translate(m_translateParams.text, m_translateParams.destLanguageTwoLetters, m_translateParams.destLanguage, m_translateParams.referencesWindow)
+        Dispatcher.BeginInvoke(New System.Threading.ThreadStart(Sub() Translate(m_translateParams.text, m_translateParams.destLanguageTwoLetters, m_translateParams.destLanguage, m_translateParams.referencesWindow)))
     End Sub
 
     Private Sub WebView_LoadCompleted(ByVal sender As Object, ByVal e As EO.WebBrowser.LoadCompletedEventArgs)
@@ -98,6 +100,11 @@ Partial Public Class GoogleTranslateWindow
         System.Threading.Thread.Sleep(2000)
         ' The argument is ignored. The text comes from m_srcText.
         SetSourceText("")
+    End Sub
+
+    Private Sub WebView_LoadFailed(ByVal sender As Object, ByVal e As EO.WebBrowser.LoadFailedEventArgs)
+        ' No LoadCompleted follows a failed load, so the translation ends here.
+        m_translationIsInProgress = False
     End Sub
 
     Public Sub WebView_NewWindow(ByVal sender As Object, ByVal e As EO.WebBrowser.NewWindowEventArgs)

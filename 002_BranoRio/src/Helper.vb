@@ -396,7 +396,7 @@ Public Class PipeServer
         Num = 0
         Dim bBoolean As Boolean
         bBoolean = Win32.ReadFile(m_hPipe, Buff, 1000, Num, 0)
-        If bBoolean Then sBuff = System.Text.Encoding.UTF8.GetString(Buff)
+        If bBoolean Then sBuff = System.Text.Encoding.UTF8.GetString(Buff, 0, CInt(Num))
         Return sBuff
     End Function
 
@@ -416,11 +416,18 @@ Public Class PipeClient
         m_hPipe = Win32.CreateFile(CStr(m_pipeName), &HC0000000UI, 0, 0, &H3, 0, 0)
     End Sub
 
+    Public Sub Disconnect()
+        If m_hPipe <> 0 Then
+            Win32.CloseHandle(m_hPipe)
+            m_hPipe = 0
+        End If
+    End Sub
+
     Public Sub SendMessageViaPipe(message As String)
         Dim dwWritten As System.UInt32 = 0
         Dim encoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding(True)
         Dim messageBuffer As Byte() = encoding.GetBytes(message)
-        Dim success As Boolean = Win32.WriteFile(m_hPipe, messageBuffer, CType(messageBuffer.Length, UInteger) + 1, dwWritten, 0)
+        Dim success As Boolean = Win32.WriteFile(m_hPipe, messageBuffer, CType(messageBuffer.Length, UInteger), dwWritten, 0)
     End Sub
 
 End Class

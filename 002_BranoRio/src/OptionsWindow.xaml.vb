@@ -12,6 +12,7 @@ Imports System.Runtime.InteropServices
 #End Region
 Partial Public Class OptionsWindow
     Private Const HOTKEY_REFERENCES_ID As Integer = 9000
+    Private Const HOTKEY_TRANSLATE_ID As Integer = 9001
     Private Const MOD_NONE As Integer = &H0      ' (none)
     Private Const MOD_ALT As Integer = &H1          ' ALT
     Private Const MOD_CONTROL As Integer = &H2       ' CTRL
@@ -94,7 +95,9 @@ Partial Public Class OptionsWindow
             End If
             RemoveHotKey()
 
-            SaveSettings()
+            ' Window_Loaded creates m_license after it has filled the controls, so a close during
+            ' loading keeps the saved settings.
+            If m_license IsNot Nothing Then SaveSettings()
 
             ' In invisible mode Window_Loaded can close the window before m_license is created.
             If Application.IsInvisibleMode = False Then
@@ -312,7 +315,7 @@ Partial Public Class OptionsWindow
         ' When translation is disabled only one key is registered, and Window_Loaded blanks its
         ' label.
         If m_translationEnabled Then
-            Win32.RegisterHotKey((New WindowInteropHelper(Me)).Handle, HOTKEY_REFERENCES_ID, MOD_NONE, m_hotKeyCodeTranslate)
+            Win32.RegisterHotKey((New WindowInteropHelper(Me)).Handle, HOTKEY_TRANSLATE_ID, MOD_NONE, m_hotKeyCodeTranslate)
         End If
     End Sub
 
@@ -376,6 +379,7 @@ Partial Public Class OptionsWindow
     Private Sub RemoveHotKey()
         RemoveWindowHook()
         Win32.UnregisterHotKey((New WindowInteropHelper(Me)).Handle, HOTKEY_REFERENCES_ID)
+        Win32.UnregisterHotKey((New WindowInteropHelper(Me)).Handle, HOTKEY_TRANSLATE_ID)
     End Sub
 
     Private Sub RemoveWindowHook()
@@ -394,11 +398,10 @@ Partial Public Class OptionsWindow
     Private Function HwndHookHandler(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr, ByRef handled As Boolean) As IntPtr
         Select Case msg
             Case &H312 'WM_HOTKEY
-                If wParam.ToInt32() = HOTKEY_REFERENCES_ID Then
+                If wParam.ToInt32() = HOTKEY_REFERENCES_ID Or wParam.ToInt32() = HOTKEY_TRANSLATE_ID Then
                     ' WM_HOTKEY carries the virtual-key code in the high word of lParam and the
                     ' modifiers in the low word, so F9 with no modifier arrives as &H780000 and
-                    ' gives vk = &H78. Both keys are registered under HOTKEY_REFERENCES_ID, so
-                    ' this code is the only thing that tells references from translation.
+                    ' gives vk = &H78. This code tells references from translation.
                     Dim vk As UInt32 = CType((lParam.ToInt32() >> 16) And &HFFFF, UInt32)
                     If vk = m_hotKeyCodeReferences Then
                         HotKeyReferencesPressed()
@@ -455,9 +458,9 @@ Partial Public Class OptionsWindow
             .dwData = &H20
             .lpData = CUInt(CInt(Marshal.StringToHGlobalUni(str)))
             Dim x As String = Marshal.PtrToStringUni(.lpData)
-            ' The byte count is characters times char size, for example 11 × 2 = 22 bytes for
+            ' The byte count takes in the null terminator, for example (11 + 1) × 2 = 24 bytes for
             ' "ShowOptions".
-            .cbData = CUInt((str.Length * Marshal.SystemDefaultCharSize))
+            .cbData = CUInt(((str.Length + 1) * Marshal.SystemDefaultCharSize))
         End With
         Dim dwSize As Integer = Marshal.SizeOf(cds)
         Dim cdsBuffer As IntPtr = Marshal.AllocHGlobal(dwSize)
@@ -572,7 +575,7 @@ Partial Public Class OptionsWindow
             End If
         Catch ex As Exception
         End Try
-        reader.Close()
+        If reader IsNot Nothing Then reader.Close()
 
         oConnection.Close()
 
@@ -641,7 +644,7 @@ Partial Public Class OptionsWindow
             End If
         Catch ex As Exception
         End Try
-        reader.Close()
+        If reader IsNot Nothing Then reader.Close()
 
         oConnection.Close()
     End Sub

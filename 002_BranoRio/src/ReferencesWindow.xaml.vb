@@ -192,6 +192,7 @@ Public Class ReferencesWindow
         Dim isMediaElement As Boolean = e.MenuInfo.MediaType = EO.WebBrowser.ContextMenuMediaType.Image
         ' The menu's Closed event calls ContextMenuClosed, which sets m_minimizeWindow back to
         ' True.
+        RemoveHandler m_contextMenu.Closed, AddressOf ContextMenuClosed
         AddHandler m_contextMenu.Closed, AddressOf ContextMenuClosed
         m_minimizeWindow = False
 
@@ -307,7 +308,7 @@ Public Class ReferencesWindow
         Dim LOOKUP_URL As String = "https://www.googleapis.com/language/translate/v2?key={0}&source={1}&target={2}&q={3}"
 
         Dim API_KEY = ""
-        Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, text)
+        Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, Uri.EscapeDataString(text))
 
         Dim requestStream As Stream = Nothing
         Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
@@ -331,24 +332,24 @@ Public Class ReferencesWindow
 
         Dim translated = ""
         Try
-            Dim Response As HttpWebResponse = request.GetResponse()
+            Using Response As HttpWebResponse = request.GetResponse()
+                If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
+                    Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
+                        Dim jsonString = reader.ReadToEnd
+                        Dim str = jsonString
+                        If SkipSymbolsIfPossible(str, """translatedText""") Then
+                            If SkipSymbolsIfPossible(str, ":") Then
+                                If SkipSymbolsIfPossible(str, """") Then
+                                    Dim index = str.IndexOf("""")
+                                    translated = str.Substring(0, index)
 
-            If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
-                Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                    Dim jsonString = reader.ReadToEnd
-                    Dim str = jsonString
-                    If SkipSymbolsIfPossible(str, """translatedText""") Then
-                        If SkipSymbolsIfPossible(str, ":") Then
-                            If SkipSymbolsIfPossible(str, """") Then
-                                Dim index = str.IndexOf("""")
-                                translated = str.Substring(0, index)
-
-                                ReplaceHTMLCodes(translated)
+                                    ReplaceHTMLCodes(translated)
+                                End If
                             End If
                         End If
-                    End If
-                End Using
-            End If
+                    End Using
+                End If
+            End Using
         Catch
         End Try
 
@@ -366,7 +367,7 @@ Public Class ReferencesWindow
         Dim LOOKUP_URL As String = "https://www.googleapis.com/language/translate/v2?key={0}&source={1}&target={2}&q={3}"
 
         Dim API_KEY = ""
-        Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, text)
+        Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, Uri.EscapeDataString(text))
 
         Dim requestStream As Stream = Nothing
         Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
@@ -390,24 +391,24 @@ Public Class ReferencesWindow
 
         Dim translated = ""
         Try
-            Dim Response As HttpWebResponse = request.GetResponse()
+            Using Response As HttpWebResponse = request.GetResponse()
+                If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
+                    Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
+                        Dim jsonString = reader.ReadToEnd
+                        Dim str = jsonString
+                        If SkipSymbolsIfPossible(str, """translatedText""") Then
+                            If SkipSymbolsIfPossible(str, ":") Then
+                                If SkipSymbolsIfPossible(str, """") Then
+                                    Dim index = str.IndexOf("""")
+                                    translated = str.Substring(0, index)
 
-            If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
-                Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                    Dim jsonString = reader.ReadToEnd
-                    Dim str = jsonString
-                    If SkipSymbolsIfPossible(str, """translatedText""") Then
-                        If SkipSymbolsIfPossible(str, ":") Then
-                            If SkipSymbolsIfPossible(str, """") Then
-                                Dim index = str.IndexOf("""")
-                                translated = str.Substring(0, index)
-
-                                ReplaceHTMLCodes(translated)
+                                    ReplaceHTMLCodes(translated)
+                                End If
                             End If
                         End If
-                    End If
-                End Using
-            End If
+                    End Using
+                End If
+            End Using
         Catch
         End Try
 
@@ -476,7 +477,7 @@ Public Class ReferencesWindow
         Dim CALL_URL As String = "http://translation.babylon-software.com/translate/babylon.php?v=1.0&q={0}&langpair={1}&callback=babylonTranslator.callback&context=babylon.0.7._babylon_api_response"
 
         Dim API_KEY = ""
-        Dim constructedURL = String.Format(CALL_URL, text, GetBabylonLongPair(src, dst))
+        Dim constructedURL = String.Format(CALL_URL, Uri.EscapeDataString(text), GetBabylonLongPair(src, dst))
 
         Dim requestStream As Stream = Nothing
         Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
@@ -500,26 +501,26 @@ Public Class ReferencesWindow
 
         Dim translated = ""
         Try
-            Dim Response As HttpWebResponse = request.GetResponse()
+            Using Response As HttpWebResponse = request.GetResponse()
+                If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
+                    Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
+                        Dim jsonString = reader.ReadToEnd
+                        Dim str = jsonString
+                        If SkipSymbolsIfPossible(str, """translatedText""") Then
+                            If SkipSymbolsIfPossible(str, ":") Then
+                                If SkipSymbolsIfPossible(str, """") Then
+                                    Dim index = str.IndexOf("""")
+                                    translated = str.Substring(0, index)
 
-            If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
-                Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                    Dim jsonString = reader.ReadToEnd
-                    Dim str = jsonString
-                    If SkipSymbolsIfPossible(str, """translatedText""") Then
-                        If SkipSymbolsIfPossible(str, ":") Then
-                            If SkipSymbolsIfPossible(str, """") Then
-                                Dim index = str.IndexOf("""")
-                                translated = str.Substring(0, index)
+                                    translated = UTF8CodesToString(translated)
 
-                                translated = UTF8CodesToString(translated)
-
-                                ReplaceHTMLCodes(translated)
+                                    ReplaceHTMLCodes(translated)
+                                End If
                             End If
                         End If
-                    End If
-                End Using
-            End If
+                    End Using
+                End If
+            End Using
         Catch
         End Try
 
@@ -543,7 +544,7 @@ Public Class ReferencesWindow
                     text = text.Substring(4)
                 End If
             End While
-            text = newtext
+            text = newtext + text
         End If
 
         Return text
@@ -712,7 +713,7 @@ Public Class ReferencesWindow
         'if text is copied then show optionswindow
         'else send keys to searcher process
         If m_translationWindow Is Nothing Then
-            m_optionsWindow.RunSendKeysTask(eSendKeysCommand.SKC_LookupText)
+            m_optionsWindow.RunSendKeysTask(eSendKeysCommand.SKC_TranslateText)
         Else
             If m_translationWindow.txtText.IsFocused Then
                 Dim s = m_translationWindow.txtText.SelectedText.Trim()
@@ -748,6 +749,7 @@ Public Class ReferencesWindow
                 m_lastSearchTime = DateTime.Now
             Catch
             End Try
+            wc.Dispose()
         End If
     End Sub
 

@@ -91,8 +91,12 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable()
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    ' The New constraint on T is what allows this parameterless construction.
-                    Return New T()
+                    Try
+                        ' The New constraint on T is what allows this parameterless construction.
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     ' An existing default instance is reused, so each window type has at most one
                     ' per MyWindows object.
