@@ -39,7 +39,7 @@ Partial Public Class Application
 		Dim strSemaphoreUnique As String
 		strSemaphoreUnique = "BranoRioSemaphore"
 
-		m_semaphore = Win32.OpenSemaphore(&H1F0003UI, False, strSemaphoreUnique)
+		m_semaphore = Win32.OpenSemaphore(Win32.SEMAPHORE_ALL_ACCESS, False, strSemaphoreUnique)
 		If m_semaphore = IntPtr.Zero Then
 			m_semaphore = Win32.CreateSemaphore(IntPtr.Zero, 1, 1, strSemaphoreUnique)
 			m_otherInstancesExist = False

@@ -68,7 +68,7 @@ Public Class ContextMenuBranoRio
     Public Sub OpenQuotesFolder()
         ' Opens the quotes folder in Explorer in a normal window. The return value is not checked,
         ' so a failure to open is silent.
-        Win32.ShellExecute(New IntPtr(0), "explore", GlobalVariables.g_s_Folder_Quotes, "", "", 1)
+        Win32.ShellExecute(New IntPtr(0), "explore", GlobalVariables.g_s_Folder_Quotes, "", "", Win32.SW_SHOWNORMAL)
     End Sub
 
     Public Sub ShowContextMenu(ByVal webView As WebView, ByVal e As EO.WebBrowser.BeforeContextMenuEventArgs, ByVal referencesClick As RoutedEventHandler, ByVal mousePoint As System.Drawing.Point, ByVal isOverImage As Boolean)

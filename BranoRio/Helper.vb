@@ -369,7 +369,7 @@ Public Class PipeServer
 
     Public Sub CreateNewPipe(pipeName As String)
         m_pipeName = "\\.\\pipe\" + pipeName
-        m_hPipe = Win32.CreateNamedPipe(CStr(m_pipeName), CUInt(&H3), CUInt(&H6), 1&, 1000&, 1000&, &HFFFFFFFFUI, 0)
+        m_hPipe = Win32.CreateNamedPipe(m_pipeName, Win32.PIPE_ACCESS_DUPLEX, Win32.PIPE_TYPE_MESSAGE Or Win32.PIPE_READMODE_MESSAGE Or Win32.PIPE_WAIT, 1, 1000, 1000, Win32.INFINITE, 0)
     End Sub
 
     Public Sub Disconnect()
@@ -413,7 +413,7 @@ Public Class PipeClient
 
     Public Sub OpenExistingPipe(pipeName As String)
         m_pipeName = "\\.\\pipe\" + pipeName
-        m_hPipe = Win32.CreateFile(CStr(m_pipeName), &HC0000000UI, 0, 0, &H3, 0, 0)
+        m_hPipe = Win32.CreateFile(m_pipeName, Win32.GENERIC_READ Or Win32.GENERIC_WRITE, 0, 0, Win32.OPEN_EXISTING, 0, 0)
     End Sub
 
     Public Sub Disconnect()

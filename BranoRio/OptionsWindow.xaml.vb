@@ -157,8 +157,8 @@ Partial Public Class OptionsWindow
             ' The defaults are set before SelectedIndex is assigned, because that assignment fires
             ' lstKeys_SelectionChanged, which overwrites m_hotKeyCodeReferences. If the stored
             ' value does not parse, F9 stays in effect with nothing selected.
-            m_hotKeyCodeReferences = &H78 'VK_F9
-            m_hotKeyCodeTranslate = &H77 'VK_F8
+            m_hotKeyCodeReferences = VK_F9
+            m_hotKeyCodeTranslate = VK_F8
 
             If sShortCutFunctionalKey.StartsWith("F") Then
                 Dim sFunctionKeyNumber = sShortCutFunctionalKey.Substring(1)
@@ -265,11 +265,11 @@ Partial Public Class OptionsWindow
     Private Sub lstKeys_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
         Select Case (lstKeys.SelectedIndex)
             Case 0
-                m_hotKeyCodeReferences = &H78 'VK_F9
+                m_hotKeyCodeReferences = VK_F9
             Case 1
-                m_hotKeyCodeReferences = &H79 'VK_F10
+                m_hotKeyCodeReferences = VK_F10
             Case 2
-                m_hotKeyCodeReferences = &H7A 'VK_F11
+                m_hotKeyCodeReferences = VK_F11
         End Select
     End Sub
 
@@ -397,7 +397,7 @@ Partial Public Class OptionsWindow
     'This function catches wHotKey from RegisterHotKey function
     Private Function HwndHookHandler(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr, ByRef handled As Boolean) As IntPtr
         Select Case msg
-            Case &H312 'WM_HOTKEY
+            Case Win32.WM_HOTKEY
                 If wParam.ToInt32() = HOTKEY_REFERENCES_ID Or wParam.ToInt32() = HOTKEY_TRANSLATE_ID Then
                     ' WM_HOTKEY carries the virtual-key code in the high word of lParam and the
                     ' modifiers in the low word, so F9 with no modifier arrives as &H780000 and
@@ -410,7 +410,7 @@ Partial Public Class OptionsWindow
                     End If
                     handled = True
                 End If
-            Case &H4A 'WM_COPYDATA
+            Case Win32.WM_COPYDATA
                 Dim x As Win32.COPYDATASTRUCT = Marshal.PtrToStructure(lParam, GetType(Win32.COPYDATASTRUCT))
                 Dim str As String = Marshal.PtrToStringUni(x.lpData)
                 If str = MessageShowOptions Then
@@ -472,7 +472,7 @@ Partial Public Class OptionsWindow
 
         ' SendMessage waits until the other instance has handled WM_COPYDATA. Only after that does
         ' Window_Loaded shut this instance down.
-        Dim result As Int32 = Win32.SendMessage(hwnd, &H4A, wndHelper.Handle, cdsBuffer)
+        Dim result As Int32 = Win32.SendMessage(hwnd, Win32.WM_COPYDATA, wndHelper.Handle, cdsBuffer)
         result = result
     End Sub
 
@@ -480,7 +480,7 @@ Partial Public Class OptionsWindow
         Dim boOk = False
         ' 0 To 20 is inclusive, so this makes up to 21 reads. Every failed read is followed by a
         ' 50 ms sleep, which is about 1.05 s before giving up.
-        For i = 0 To VK_CAPITAL 'Number of attempts is VK_CAPITAL (hex 0x14 = 20)
+        For i = 0 To 20
             text = ClipboardTools.GetTextFromClipboard()
             ' Whitespace-only text counts as empty and keeps the polling going.
             text = text.Trim
