@@ -31,13 +31,13 @@ Partial Public Class GoogleTranslateWindow
         AddHandler m_webControl.WebView.LoadFailed, AddressOf WebView_LoadFailed
     End Sub
 
-    Public Sub HearSouce()
+    Public Sub HearSource()
         Dim s As String = "document.getElementById(""gt-src-listen"").addEventListener(""click"", function(){alert(""hear source"");});" & vbCrLf
-        m_scriptCall = new EO.WebBrowser.ScriptCall(s, AddressOf HearSouceCallback)
+        m_scriptCall = new EO.WebBrowser.ScriptCall(s, AddressOf HearSourceCallback)
         m_webControl.WebView.QueueScriptCall(m_scriptCall)
     End Sub
 
-    Private Sub HearSouceCallback()
+    Private Sub HearSourceCallback()
     End Sub
 
     ''' <summary>
@@ -154,13 +154,13 @@ Partial Public Class GoogleTranslateWindow
         m_stopAttempts = True
     End Sub
 
-    Private Sub CLickOnTranslateButton()
+    Private Sub ClickOnTranslateButton()
         Dim scriptCode As String = "document.getElementById(""gt-submit"").click();"
-        m_scriptCall = New EO.WebBrowser.ScriptCall(scriptCode, AddressOf CLickOnTranslateButtonCallback)
+        m_scriptCall = New EO.WebBrowser.ScriptCall(scriptCode, AddressOf ClickOnTranslateButtonCallback)
         m_webControl.WebView.QueueScriptCall(m_scriptCall)
     End Sub
 
-    Private Sub CLickOnTranslateButtonCallback()
+    Private Sub ClickOnTranslateButtonCallback()
         GetTranslatedTextTask()
     End Sub
 
@@ -227,17 +227,17 @@ Partial Public Class GoogleTranslateWindow
         Dispatcher.BeginInvoke(New System.Threading.ThreadStart(AddressOf GetTranslatedText))
     End Sub
 
-    Private Sub CLickOnDstLangListBox()
+    Private Sub ClickOnDstLangListBox()
         Dim scriptCode As String =
 "function my(){" & vbCrLf
         scriptCode &= "       var btn = document.getElementById(""gt-tl-gms"");" & vbCrLf
         scriptCode &= "       btn.click();" & vbCrLf
         scriptCode &= "}" & vbCrLf
         scriptCode &= "my();" & vbCrLf
-        m_scriptCall = New EO.WebBrowser.ScriptCall(scriptCode, AddressOf CLickOnDstLangListBoxCallback)
+        m_scriptCall = New EO.WebBrowser.ScriptCall(scriptCode, AddressOf ClickOnDstLangListBoxCallback)
         m_webControl.WebView.QueueScriptCall(m_scriptCall)
     End Sub
 
-    Private Sub CLickOnDstLangListBoxCallback()
+    Private Sub ClickOnDstLangListBoxCallback()
     End Sub
 End Class

@@ -394,9 +394,9 @@ Public Class PipeServer
         Dim Num As System.UInt32
         ReDim Buff(1000)
         Num = 0
-        Dim bBoolean As Boolean
-        bBoolean = Win32.ReadFile(m_hPipe, Buff, 1000, Num, 0)
-        If bBoolean Then sBuff = System.Text.Encoding.UTF8.GetString(Buff, 0, CInt(Num))
+        Dim bRead As Boolean
+        bRead = Win32.ReadFile(m_hPipe, Buff, 1000, Num, 0)
+        If bRead Then sBuff = System.Text.Encoding.UTF8.GetString(Buff, 0, CInt(Num))
         Return sBuff
     End Function
 

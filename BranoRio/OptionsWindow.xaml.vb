@@ -38,7 +38,7 @@ Partial Public Class OptionsWindow
     Private m_hotKeyCodeReferences As UInt32
     Private m_hotKeyCodeTranslate As UInt32
     Private m_referencesWindow As ReferencesWindow = Nothing
-    Private clipboardTools As New ClipboardTools(TextDataFormat.Text)
+    Private m_clipboardTools As New ClipboardTools(TextDataFormat.Text)
 
     Private m_busy = False 'When LP is finding the references this gets set to true so second reference search is not allowes
 
@@ -425,7 +425,7 @@ Partial Public Class OptionsWindow
         If m_busy = False Then
             m_busy = True
             'Remember the prevuse clipboard text so we can restore it
-            clipboardTools.SavePreviousClipboardTextInUnicode()
+            m_clipboardTools.SavePreviousClipboardTextInUnicode()
             ' Emptying the clipboard first means any non-empty text read afterwards came from this
             ' copy and was not left over from earlier.
             ClipboardTools.SetTextToClipboard("")
@@ -528,7 +528,7 @@ Partial Public Class OptionsWindow
         ' The user's earlier clipboard text is restored whether the read succeeded or not. m_busy
         ' is cleared only after that, so another hotkey cannot start while the clipboard holds the
         ' copied selection.
-        clipboardTools.RestorePreviousClipboardTextInUnicode()
+        m_clipboardTools.RestorePreviousClipboardTextInUnicode()
 
         m_busy = False
     End Sub
@@ -556,7 +556,7 @@ Partial Public Class OptionsWindow
                     Dim sQueryString As String = reader.GetString(1)
                     Dim iQueryID As Integer = reader.GetValue(2)
 
-                    For Each rb As Object In st.Children
+                    For Each rb As Object In panelReferenceSources.Children
                         Dim content As String = rb.Content
                         If content = sName Then
                             If CType(rb, RadioButton).IsChecked Then
@@ -616,7 +616,7 @@ Partial Public Class OptionsWindow
                     r.Content = s
                     ' Radio buttons in the same panel with no GroupName form one group, so at most
                     ' one is checked. SaveSettings relies on that.
-                    st.Children.Add(r)
+                    panelReferenceSources.Children.Add(r)
 
                     Dim setLabelVisibility As New Setter With {
                         .Property = Control.FontWeightProperty,

@@ -311,7 +311,7 @@ Public Class ReferencesWindow
         Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, Uri.EscapeDataString(text))
 
         Dim requestStream As Stream = Nothing
-        Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
 
         'HTTP POST with GET override has no length restriction (unlike GET)
         Dim request As HttpWebRequest = WebRequest.Create(constructedURL)
@@ -322,10 +322,10 @@ Public Class ReferencesWindow
         request.ContentType = "application/x-www-form-urlencoded"
 
         Try
-            'first write bites to stream
-            request.ContentLength = bites.Length
+            'first write bytes to stream
+            request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
-            requestStream.Write(bites, 0, bites.Length)
+            requestStream.Write(bytes, 0, bytes.Length)
             requestStream.Close()
         Catch
         End Try
@@ -370,7 +370,7 @@ Public Class ReferencesWindow
         Dim constructedURL = String.Format(LOOKUP_URL, API_KEY, src, dst, Uri.EscapeDataString(text))
 
         Dim requestStream As Stream = Nothing
-        Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
 
         'HTTP POST with GET override has no length restriction (unlike GET)
         Dim request As HttpWebRequest = WebRequest.Create(constructedURL)
@@ -381,10 +381,10 @@ Public Class ReferencesWindow
         request.ContentType = "application/x-www-form-urlencoded"
 
         Try
-            'first write bites to stream
-            request.ContentLength = bites.Length
+            'first write bytes to stream
+            request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
-            requestStream.Write(bites, 0, bites.Length)
+            requestStream.Write(bytes, 0, bytes.Length)
             requestStream.Close()
         Catch
         End Try
@@ -480,7 +480,7 @@ Public Class ReferencesWindow
         Dim constructedURL = String.Format(CALL_URL, Uri.EscapeDataString(text), GetBabylonLongPair(src, dst))
 
         Dim requestStream As Stream = Nothing
-        Dim bites As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(constructedURL)
 
         'HTTP POST with GET override has no length restriction (unlike GET)
         Dim request As HttpWebRequest = WebRequest.Create(constructedURL)
@@ -491,10 +491,10 @@ Public Class ReferencesWindow
         request.ContentType = "application/x-www-form-urlencoded"
 
         Try
-            'first write bites to stream
-            request.ContentLength = bites.Length
+            'first write bytes to stream
+            request.ContentLength = bytes.Length
             requestStream = request.GetRequestStream()
-            requestStream.Write(bites, 0, bites.Length)
+            requestStream.Write(bytes, 0, bytes.Length)
             requestStream.Close()
         Catch
         End Try

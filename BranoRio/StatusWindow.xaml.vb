@@ -53,14 +53,14 @@ Public Class StatusWindow
     End Sub
 
     Private Sub img_AnimationLoaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim dblWidth As Integer
-        Dim dblHeight As Integer
+        Dim intWidth As Integer
+        Dim intHeight As Integer
         ' The image takes the animation's own size, rounded to whole units by CInt.
-        dblWidth = CInt(Me.img.Source.Width)
-        dblHeight = CInt(Me.img.Source.Height)
+        intWidth = CInt(Me.img.Source.Width)
+        intHeight = CInt(Me.img.Source.Height)
 
-        Me.img.Width = dblWidth
-        Me.img.Height = dblHeight
+        Me.img.Width = intWidth
+        Me.img.Height = intHeight
     End Sub
 
 #End Region

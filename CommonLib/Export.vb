@@ -39,8 +39,8 @@ Public Class ExportSelectionAsTXT
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Exporting selection to a TXT document")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Exporting selection to a TXT document")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
 
       strFileName = saveFileDialog.FileName
       ' The worker gets the task name first; here args(1) is the file name and args(2) the
@@ -48,11 +48,11 @@ Public Class ExportSelectionAsTXT
       args(0) = "ExportSelectionToTXT"
       args(1) = strFileName
       args(2) = m_text
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       ' Only the TXT exports start this countdown: ten one-second ticks, about ten seconds in all.
       intSecondsLeftForExportingPageToTXT = 10
-      ItsTimer.Interval = New TimeSpan(0, 0, 1)
-      ItsTimer.IsEnabled = True
+      timeoutTimer.Interval = New TimeSpan(0, 0, 1)
+      timeoutTimer.IsEnabled = True
 
       ' This flag is set only after the worker has started and is cleared again in
       ' HandleSavingAndExporting.
@@ -73,7 +73,7 @@ Public Class ExportSelectionAsTXT
   ''' </summary>
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     ' Comparing ToString() with "True" accepts both a Boolean True and the string "True". Any
     ' other value is shown to the user as the error text.
@@ -86,9 +86,9 @@ Public Class ExportSelectionAsTXT
 
     ' The status window closes before CompletedCallback, so it is gone once the export counts as
     ' finished.
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
     CompletedCallback()
     GoToCheckResultOfExportingToTXT = False
     ' Returns focus to the owner window after the message box.
@@ -126,14 +126,14 @@ Public Class ExportPageAsPDF
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Saving page as PDF document")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Saving page as PDF document")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
       strFileName = saveFileDialog.FileName
       args(0) = "SavePageAsPDFDocument"
       ' args(1) is the URL and args(2) the target file, the reverse of the HTML export.
       args(1) = m_webView.Url
       args(2) = strFileName
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       GoToCheckResultOfSavingAsPDF = True
       g_s_Folder_Quotes = Path.GetDirectoryName(saveFileDialog.FileName)
     Else
@@ -143,7 +143,7 @@ Public Class ExportPageAsPDF
 
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     If m_SavingOrConversionResult.ToString() = "True" Then
       MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Saving page as PDF document")
@@ -151,9 +151,9 @@ Public Class ExportPageAsPDF
       MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error while saving page as PDF document")
     End If
 
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
     CompletedCallback()
     GoToCheckResultOfSavingAsPDF = False
     SetForegroundWindow(New Interop.WindowInteropHelper(m_ownerWindow).Handle)
@@ -187,13 +187,13 @@ Public Class ExportPageAsDoc
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Saving page as MS Word document")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Saving page as MS Word document")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
       strFileName = saveFileDialog.FileName
       args(0) = "SavePageAsMSWordDocument"
       args(1) = m_webView.Url
       args(2) = strFileName
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       GoToCheckResultOfSavingAsMSWordDocument = True
       g_s_Folder_Quotes = Path.GetDirectoryName(saveFileDialog.FileName)
     Else
@@ -203,7 +203,7 @@ Public Class ExportPageAsDoc
 
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     If m_SavingOrConversionResult.ToString() = "True" Then
       MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
@@ -212,9 +212,9 @@ Public Class ExportPageAsDoc
       MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error saving page as MS Word document")
     End If
 
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
     CompletedCallback()
     GoToCheckResultOfSavingAsMSWordDocument = False
     SetForegroundWindow(New Interop.WindowInteropHelper(m_ownerWindow).Handle)
@@ -246,13 +246,13 @@ Public Class ExportPageAsRTF
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Saving page as an RTF document")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Saving page as an RTF document")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
       strFileName = saveFileDialog.FileName
       args(0) = "ExportPageToRTF"
       args(1) = m_webView.Url
       args(2) = strFileName
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       GoToCheckResultOfExportingToRTF = True
       g_s_Folder_Quotes = Path.GetDirectoryName(saveFileDialog.FileName)
     Else
@@ -262,7 +262,7 @@ Public Class ExportPageAsRTF
 
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     If m_SavingOrConversionResult.ToString() = "True" Then
       MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
@@ -271,9 +271,9 @@ Public Class ExportPageAsRTF
       MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error saving page as an RTF document")
     End If
 
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
 
     CompletedCallback()
     GoToCheckResultOfExportingToRTF = False
@@ -305,14 +305,14 @@ Public Class ExportPageAsHTML
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Exporting page to an HTML file")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Exporting page to an HTML file")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
       strFileName = saveFileDialog.FileName
       args(0) = "ExportPageToHTML"
       args(1) = strFileName
       ' Here the file name comes first and the URL second.
       args(2) = m_webView.Url
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       GoToCheckResultOfExportingToHTML = True
       g_s_Folder_Quotes = Path.GetDirectoryName(saveFileDialog.FileName)
     Else
@@ -322,7 +322,7 @@ Public Class ExportPageAsHTML
 
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     If m_SavingOrConversionResult.ToString() = "True" Then
       MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
@@ -331,9 +331,9 @@ Public Class ExportPageAsHTML
       MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error exporting page to an HTML document")
     End If
 
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
     CompletedCallback()
     GoToCheckResultOfExportingToHTML = False
     SetForegroundWindow(New Interop.WindowInteropHelper(m_ownerWindow).Handle)
@@ -364,18 +364,18 @@ Public Class ExportPageAsTXT
     End Try
 
     If result = True Then
-      sw = CreateStatusWindow("Exporting page to a TXT document")
-      sebw = New System.ComponentModel.BackgroundWorker()
+      statusWindow = CreateStatusWindow("Exporting page to a TXT document")
+      exportWorker = New System.ComponentModel.BackgroundWorker()
 
       strFileName = saveFileDialog.FileName
       args(0) = "ExportPageToTXT"
       args(1) = strFileName
       ' This task passes the WebView object itself rather than its URL.
       args(2) = m_webView
-      sebw.RunWorkerAsync(args)
+      exportWorker.RunWorkerAsync(args)
       intSecondsLeftForExportingPageToTXT = 10
-      ItsTimer.Interval = New TimeSpan(0, 0, 1)
-      ItsTimer.IsEnabled = True
+      timeoutTimer.Interval = New TimeSpan(0, 0, 1)
+      timeoutTimer.IsEnabled = True
 
       GoToCheckResultOfExportingToTXT = True
       g_s_Folder_Quotes = Path.GetDirectoryName(saveFileDialog.FileName)
@@ -386,7 +386,7 @@ Public Class ExportPageAsTXT
 
   Public Overrides Sub HandleSavingAndExporting(ByRef wv As WebView, ByVal strTask As String,
                                                 Optional ByVal ClearStaticVariables As Boolean = False)
-    sebw = Nothing
+    exportWorker = Nothing
 
     If m_SavingOrConversionResult.ToString() = "True" Then
       MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information,
@@ -395,9 +395,9 @@ Public Class ExportPageAsTXT
       MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error exporting page to a TXT document")
     End If
 
-    sw.Close()
+    statusWindow.Close()
 
-    sw = Nothing
+    statusWindow = Nothing
     CompletedCallback()
     GoToCheckResultOfExportingToTXT = False
     SetForegroundWindow(New Interop.WindowInteropHelper(m_ownerWindow).Handle)

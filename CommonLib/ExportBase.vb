@@ -2,20 +2,21 @@ Imports SautinSoft
 
 Public Class ExportBase
 
-    Protected WithEvents sebw As System.ComponentModel.BackgroundWorker
+    Protected WithEvents exportWorker As System.ComponentModel.BackgroundWorker
 
     Protected m_SavingOrConversionResult As Object
 
-    Protected WithEvents ItsTimer As New System.Windows.Threading.DispatcherTimer
+    Protected WithEvents timeoutTimer As New System.Windows.Threading.DispatcherTimer
 
     Protected m_dispatcher As System.Windows.Threading.Dispatcher
 
     Protected m_webView As EO.WebBrowser.WebView
 
-    Protected sw As IStatusWindow
+    Protected statusWindow As IStatusWindow
 
     ''' <summary>
-    ''' Three slots, indexed 0 to 2, matching the task name and two operands that sebw_DoWork reads.
+    ''' Three slots, indexed 0 to 2, matching the task name and two operands that
+    ''' exportWorker_DoWork reads.
     ''' </summary>
     Protected args(2) As Object
     Protected strFileName As String
@@ -147,13 +148,13 @@ Public Class ExportBase
 
     Protected Function CreateStatusWindow(ByVal text As String) As IStatusWindow
 
-        Dim nsw As IStatusWindow = m_exportManager.AppInfo.m_commonWindows.CreateStatusWindow
-        nsw.Owner = m_ownerWindow
-        nsw.SetDimensions()
-        nsw.SetText(text)
-        nsw.Show()
+        Dim newStatusWindow As IStatusWindow = m_exportManager.AppInfo.m_commonWindows.CreateStatusWindow
+        newStatusWindow.Owner = m_ownerWindow
+        newStatusWindow.SetDimensions()
+        newStatusWindow.SetText(text)
+        newStatusWindow.Show()
 
-        Return nsw
+        Return newStatusWindow
 
     End Function
 
@@ -163,14 +164,14 @@ Public Class ExportBase
     ''' and reports a timeout result through the normal completion path. The counter is reset to 10
     ''' either way, so answering No means the question comes back 10 ticks later.
     ''' </summary>
-    Private Sub ItsTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ItsTimer.Tick
+    Private Sub timeoutTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timeoutTimer.Tick
 
         Me.intSecondsLeftForExportingPageToTXT -= 1
 
         If Me.intSecondsLeftForExportingPageToTXT = 0 Then
             Dim res As System.Windows.MessageBoxResult = System.Windows.MessageBox.Show(Me.m_ownerWindow, "The saving or exporting operation is taking too much time. Cancel it?", "Warning", System.Windows.MessageBoxButton.YesNo, System.Windows.MessageBoxImage.Question)
             If res = System.Windows.MessageBoxResult.Yes Then
-                Me.ItsTimer.IsEnabled = False
+                Me.timeoutTimer.IsEnabled = False
                 Me.m_SavingOrConversionResult = "Error: timeout. WebView.GetText didn't return in a reasonable time. Try to refresh the current page or restart your browser."
                 Me.HandleSavingAndExporting(Nothing, "")
             End If
@@ -186,7 +187,7 @@ Public Class ExportBase
     ''' and Nothing for an unknown task. Passing Nothing and "" marks this as the result-handling
     ''' call, the same one the timeout path makes.
     ''' </summary>
-    Private Sub sebw_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles sebw.RunWorkerCompleted
+    Private Sub exportWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles exportWorker.RunWorkerCompleted
 
         Me.m_SavingOrConversionResult = e.Result
         HandleSavingAndExporting(Nothing, "")
@@ -200,7 +201,7 @@ Public Class ExportBase
     ''' the order is reversed: e.Argument(1) is the output path. The members used on e.Argument(2)
     ''' are late-bound.
     ''' </summary>
-    Private Sub sebw_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles sebw.DoWork
+    Private Sub exportWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles exportWorker.DoWork
 
         If e.Argument(0) = "SavePageAsPDFDocument" Then ' save page as PDF
             Dim htmlToPdfConverter As EO.Pdf.HtmlToPdf
@@ -267,7 +268,7 @@ Public Class ExportBase
                 e.Result = "Error: " & ex.Message
                 Exit Sub
             End Try
-            Me.ItsTimer.IsEnabled = False
+            Me.timeoutTimer.IsEnabled = False
 
         ElseIf e.Argument(0) = "SaveSelectionAsPDFDocument" Then ' SaveHTMLSelectionAsPDFDocument
             Dim htmlToPdfConverter As EO.Pdf.HtmlToPdf
@@ -289,7 +290,7 @@ Public Class ExportBase
 
             Try
                 IO.File.WriteAllText(e.Argument(1), e.Argument(2))
-                Me.ItsTimer.IsEnabled = False
+                Me.timeoutTimer.IsEnabled = False
             Catch ex As Exception
                 e.Result = "Error: " & ex.Message
                 Exit Sub

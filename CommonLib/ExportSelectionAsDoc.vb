@@ -27,31 +27,30 @@ Public Class ExportSelectionAsDoc
             MessageBox.Show("Please highlight the content to export!", m_exportManager.AppInfo.Name, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
-        Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-        choofdlg.FileName = MakeAValidFileName(m_webView.Title) & ".doc"
-        choofdlg.DefaultExt = ".doc"
-        choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-        choofdlg.Filter = "MS Word documents (*.doc)|*.doc"
-        Dim choofdlgResult As Boolean
-        ' If ShowDialog throws, choofdlgResult stays False and the export is treated as cancelled.
+        Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+        saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".doc"
+        saveFileDialog.DefaultExt = ".doc"
+        saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+        saveFileDialog.Filter = "MS Word documents (*.doc)|*.doc"
+        Dim result As Boolean
+        ' If ShowDialog throws, result stays False and the export is treated as cancelled.
         Try
-            choofdlgResult = choofdlg.ShowDialog
+            result = saveFileDialog.ShowDialog
         Catch ex As Exception
             MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
         End Try
-        If choofdlgResult = True Then
+        If result = True Then
             'use Export Manager
-            sw = CreateStatusWindow("Saving selection as MS Word document")
-            sebw = New System.ComponentModel.BackgroundWorker()
-            'sw  is Status Window
-            strFileName = choofdlg.FileName
+            statusWindow = CreateStatusWindow("Saving selection as MS Word document")
+            exportWorker = New System.ComponentModel.BackgroundWorker()
+            strFileName = saveFileDialog.FileName
             ' Passed by position: task name, selected HTML, then target file.
             args(0) = "SaveSelectionAsMSWordDocument"
             args(1) = m_html
             args(2) = strFileName
-            sebw.RunWorkerAsync(args)
+            exportWorker.RunWorkerAsync(args)
             GoToCheckResultOfSavingAsMSWordDocument = True
-            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
         Else
             AfterExport()
         End If
@@ -60,17 +59,17 @@ Public Class ExportSelectionAsDoc
 
     ''' <summary>
     ''' Ignores its arguments and always reports a Word save. Call it only after Export has started
-    ''' the worker, since sw must still be set.
+    ''' the worker, since statusWindow must still be set.
     ''' </summary>
     Public Overrides Sub HandleSavingAndExporting(ByRef wv As EO.WebBrowser.WebView, ByVal strTask As String, Optional ByVal ClearStaticVariables As Boolean = False)
-        sebw = Nothing
+        exportWorker = Nothing
         If m_SavingOrConversionResult.ToString = "True" Then
             MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Saving page as MS Word document")
         Else
             MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error saving page as MS Word document")
         End If
-        sw.Close()
-        sw = Nothing
+        statusWindow.Close()
+        statusWindow = Nothing
         CompletedCallback()
         GoToCheckResultOfSavingAsMSWordDocument = False
         Win32.SetForegroundWindow(New WindowInteropHelper(m_ownerWindow).Handle)

@@ -25,33 +25,32 @@ Public Class ExportSelectionAsHTML
             MessageBox.Show("Please highlight the content to export!", m_exportManager.AppInfo.Name, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
-        Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-        choofdlg = New Microsoft.Win32.SaveFileDialog
-        choofdlg.FileName = MakeAValidFileName(m_webView.Title) & ".html"
-        choofdlg.DefaultExt = ".html"
-        choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-        choofdlg.Filter = "HTML documents (*.html)|*.html"
-        Dim choofdlgResult As Boolean
-        ' If ShowDialog throws, choofdlgResult stays False and the export is treated as cancelled.
+        Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+        saveFileDialog = New Microsoft.Win32.SaveFileDialog
+        saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".html"
+        saveFileDialog.DefaultExt = ".html"
+        saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+        saveFileDialog.Filter = "HTML documents (*.html)|*.html"
+        Dim result As Boolean
+        ' If ShowDialog throws, result stays False and the export is treated as cancelled.
         Try
-            choofdlgResult = choofdlg.ShowDialog
+            result = saveFileDialog.ShowDialog
         Catch ex As Exception
             MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
         End Try
-        If choofdlgResult = True Then
+        If result = True Then
             'use Export Manager
-            sw = CreateStatusWindow("Exporting selection to an HTML file")
-            sebw = New System.ComponentModel.BackgroundWorker()
-            'sw  is Status Window
-            strFileName = choofdlg.FileName
+            statusWindow = CreateStatusWindow("Exporting selection to an HTML file")
+            exportWorker = New System.ComponentModel.BackgroundWorker()
+            strFileName = saveFileDialog.FileName
             ' For this task the target file comes second and the selected HTML third, unlike the
             ' PDF, Word and RTF selection tasks.
             args(0) = "ExportSelectionToHTML"
             args(1) = strFileName
             args(2) = m_html
-            sebw.RunWorkerAsync(args)
+            exportWorker.RunWorkerAsync(args)
             GoToCheckResultOfExportingToHTML = True
-            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
         Else
             AfterExport()
         End If
@@ -60,17 +59,17 @@ Public Class ExportSelectionAsHTML
 
     ''' <summary>
     ''' Ignores its arguments and always reports an HTML export. Call it only after Export has
-    ''' started the worker, since sw must still be set.
+    ''' started the worker, since statusWindow must still be set.
     ''' </summary>
     Public Overrides Sub HandleSavingAndExporting(ByRef wv As EO.WebBrowser.WebView, ByVal strTask As String, Optional ByVal ClearStaticVariables As Boolean = False)
-        sebw = Nothing
+        exportWorker = Nothing
         If m_SavingOrConversionResult.ToString = "True" Then
             MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Exporting selection to an HTML file")
         Else
             MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error exporting selection to an HTML document")
         End If
-        sw.Close()
-        sw = Nothing
+        statusWindow.Close()
+        statusWindow = Nothing
         CompletedCallback()
         GoToCheckResultOfExportingToHTML = False
         Win32.SetForegroundWindow(New WindowInteropHelper(m_ownerWindow).Handle)

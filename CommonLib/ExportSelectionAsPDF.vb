@@ -38,35 +38,34 @@ Public Class ExportSelectionAsPDF
             ' own address to find its images.
             HTMLTools.ChangeImagesPathsFromRelativeToAbsolute(m_html, m_domain)
         End If
-        Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-        choofdlg.FileName = MakeAValidFileName(m_webView.Title) & ".pdf"
-        choofdlg.DefaultExt = ".pdf"
-        choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-        choofdlg.Filter = "PDF documents (*.pdf)|*.pdf"
-        Dim choofdlgResult As Boolean
-        ' ShowDialog returns a nullable Boolean. If it throws, choofdlgResult stays False and the
+        Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+        saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".pdf"
+        saveFileDialog.DefaultExt = ".pdf"
+        saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+        saveFileDialog.Filter = "PDF documents (*.pdf)|*.pdf"
+        Dim result As Boolean
+        ' ShowDialog returns a nullable Boolean. If it throws, result stays False and the
         ' export is treated as cancelled.
         Try
-            choofdlgResult = choofdlg.ShowDialog
+            result = saveFileDialog.ShowDialog
         Catch ex As Exception
             MsgBox("Message: " & ex.Message)
         End Try
-        If choofdlgResult = True Then
+        If result = True Then
             'use Export Manager
-            sw = CreateStatusWindow("Saving selection as PDF document")
-            sebw = New System.ComponentModel.BackgroundWorker()
-            'sw  is Status Window
-            strFileName = choofdlg.FileName
+            statusWindow = CreateStatusWindow("Saving selection as PDF document")
+            exportWorker = New System.ComponentModel.BackgroundWorker()
+            strFileName = saveFileDialog.FileName
             ' args goes to the worker by position: task name, selected HTML, then target file.
             args(0) = "SaveSelectionAsPDFDocument"
             args(1) = m_html
             args(2) = strFileName
-            sebw.RunWorkerAsync(args)
+            exportWorker.RunWorkerAsync(args)
             ' Marks a pending result, so the next call to HandleSavingAndExporting reports it
             ' instead of starting a new export.
             GoToCheckResultOfSavingAsPDF = True
             ' The folder is remembered only once a file has been chosen.
-            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+            GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
         Else
             ' Cancel starts no worker, so AfterExport runs straight away.
             AfterExport()
@@ -91,7 +90,7 @@ Public Class ExportSelectionAsPDF
         End If
         ' Flags are checked in this order, and only the first one set is handled per call.
         If GoToCheckResultOfSavingAsPDF = True Then
-            sebw = Nothing
+            exportWorker = Nothing
             ' The result is compared as text. Only "True" means success; any other value is itself
             ' shown as the error message.
             If m_SavingOrConversionResult.ToString = "True" Then
@@ -99,53 +98,53 @@ Public Class ExportSelectionAsPDF
             Else
                 MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error while saving page as PDF document")
             End If
-            sw.Close()
-            sw = Nothing
+            statusWindow.Close()
+            statusWindow = Nothing
             ' Cleared so the next call starts a new export instead of reporting this one again.
             GoToCheckResultOfSavingAsPDF = False
             CompletedCallback()
         ElseIf GoToCheckResultOfSavingAsMSWordDocument = True Then
-            sebw = Nothing
+            exportWorker = Nothing
             If m_SavingOrConversionResult.ToString = "True" Then
                 MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Saving page as MS Word document")
             Else
                 MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error saving page as MS Word document")
             End If
-            sw.Close()
-            sw = Nothing
+            statusWindow.Close()
+            statusWindow = Nothing
             GoToCheckResultOfSavingAsMSWordDocument = False
             CompletedCallback()
         ElseIf GoToCheckResultOfExportingToRTF = True Then
-            sebw = Nothing
+            exportWorker = Nothing
             If m_SavingOrConversionResult.ToString = "True" Then
                 MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Saving page as an RTF document")
             Else
                 MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error saving page as an RTF document")
             End If
-            sw.Close()
-            sw = Nothing
+            statusWindow.Close()
+            statusWindow = Nothing
             GoToCheckResultOfExportingToRTF = False
             CompletedCallback()
         ElseIf GoToCheckResultOfExportingToHTML = True Then
-            sebw = Nothing
+            exportWorker = Nothing
             If m_SavingOrConversionResult.ToString = "True" Then
                 MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Exporting page to an HTML file")
             Else
                 MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error exporting page to an HTML document")
             End If
-            sw.Close()
-            sw = Nothing
+            statusWindow.Close()
+            statusWindow = Nothing
             GoToCheckResultOfExportingToHTML = False
             CompletedCallback()
         ElseIf GoToCheckResultOfExportingToTXT = True Then
-            sebw = Nothing
+            exportWorker = Nothing
             If m_SavingOrConversionResult.ToString = "True" Then
                 MsgBox("Saved successfully to """ & strFileName & """", MsgBoxStyle.Information, "Exporting page to a TXT document")
             Else
                 MsgBox(m_SavingOrConversionResult, MsgBoxStyle.Exclamation, "Error exporting page to a TXT document")
             End If
-            sw.Close()
-            sw = Nothing
+            statusWindow.Close()
+            statusWindow = Nothing
             GoToCheckResultOfExportingToTXT = False
             CompletedCallback()
         Else
@@ -155,146 +154,141 @@ Public Class ExportSelectionAsPDF
                 Return
             End If
             If strTask = "SavePageAsPDFDocument" Then
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".pdf"
-                choofdlg.DefaultExt = ".pdf"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-                choofdlg.Filter = "PDF documents (*.pdf)|*.pdf"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".pdf"
+                saveFileDialog.DefaultExt = ".pdf"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+                saveFileDialog.Filter = "PDF documents (*.pdf)|*.pdf"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Information)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     'use Export Manager
-                    sw = CreateStatusWindow("Saving page as PDF document")
-                    sebw = New System.ComponentModel.BackgroundWorker()
-                    'sw  is Status Window
-                    strFileName = choofdlg.FileName
+                    statusWindow = CreateStatusWindow("Saving page as PDF document")
+                    exportWorker = New System.ComponentModel.BackgroundWorker()
+                    strFileName = saveFileDialog.FileName
                     args(0) = "SavePageAsPDFDocument"
                     ' Page exports hand the worker the URL, not the page HTML.
                     args(1) = wv.Url
                     args(2) = strFileName
-                    sebw.RunWorkerAsync(args)
+                    exportWorker.RunWorkerAsync(args)
                     GoToCheckResultOfSavingAsPDF = True
-                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     ' Returning skips the SetForegroundWindow call at the end while the status
                     ' window is up. That call runs when the result is reported.
                     Return
                 End If
             ElseIf strTask = "SavePageAsMSWordDocument" Then
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".doc"
-                choofdlg.DefaultExt = ".doc"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-                choofdlg.Filter = "MS Word documents (*.doc)|*.doc"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".doc"
+                saveFileDialog.DefaultExt = ".doc"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+                saveFileDialog.Filter = "MS Word documents (*.doc)|*.doc"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     'use Export Manager
-                    sw = CreateStatusWindow("Saving page as MS Word document")
-                    sebw = New System.ComponentModel.BackgroundWorker()
-                    'sw  is Status Window
-                    strFileName = choofdlg.FileName
+                    statusWindow = CreateStatusWindow("Saving page as MS Word document")
+                    exportWorker = New System.ComponentModel.BackgroundWorker()
+                    strFileName = saveFileDialog.FileName
                     args(0) = "SavePageAsMSWordDocument"
                     args(1) = wv.Url
                     args(2) = strFileName
-                    sebw.RunWorkerAsync(args)
+                    exportWorker.RunWorkerAsync(args)
                     GoToCheckResultOfSavingAsMSWordDocument = True
-                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     Return
                 End If
             ElseIf strTask = "ExportPageToRTF" Then
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".rtf"
-                choofdlg.DefaultExt = ".rtf"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-                choofdlg.Filter = "RTF documents (*.rtf)|*.rtf"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".rtf"
+                saveFileDialog.DefaultExt = ".rtf"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+                saveFileDialog.Filter = "RTF documents (*.rtf)|*.rtf"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     'use Export Manager
-                    sw = CreateStatusWindow("Saving page as an RTF document")
-                    sebw = New System.ComponentModel.BackgroundWorker()
-                    'sw  is Status Window
-                    strFileName = choofdlg.FileName
+                    statusWindow = CreateStatusWindow("Saving page as an RTF document")
+                    exportWorker = New System.ComponentModel.BackgroundWorker()
+                    strFileName = saveFileDialog.FileName
                     args(0) = "ExportPageToRTF"
                     args(1) = wv.Url
                     args(2) = strFileName
-                    sebw.RunWorkerAsync(args)
+                    exportWorker.RunWorkerAsync(args)
                     GoToCheckResultOfExportingToRTF = True
-                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     Return
                 End If
             ElseIf strTask = "ExportPageToHTML" Then
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".html"
-                choofdlg.DefaultExt = ".html"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-                choofdlg.Filter = "HTML documents (*.html)|*.html"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".html"
+                saveFileDialog.DefaultExt = ".html"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+                saveFileDialog.Filter = "HTML documents (*.html)|*.html"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     'use Export Manager
-                    sw = CreateStatusWindow("Exporting page to an HTML file")
-                    sebw = New System.ComponentModel.BackgroundWorker()
-                    'sw  is Status Window
-                    strFileName = choofdlg.FileName
+                    statusWindow = CreateStatusWindow("Exporting page to an HTML file")
+                    exportWorker = New System.ComponentModel.BackgroundWorker()
+                    strFileName = saveFileDialog.FileName
                     ' For this task the target file comes second and the URL third, the reverse of
                     ' the PDF, Word and RTF tasks.
                     args(0) = "ExportPageToHTML"
                     args(1) = strFileName
                     args(2) = wv.Url
-                    sebw.RunWorkerAsync(args)
+                    exportWorker.RunWorkerAsync(args)
                     GoToCheckResultOfExportingToHTML = True
-                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     Return
                 End If
             ElseIf strTask = "ExportPageToTXT" Then
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".txt"
-                choofdlg.DefaultExt = ".txt"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
-                choofdlg.Filter = "Text documents (*.txt)|*.txt"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".txt"
+                saveFileDialog.DefaultExt = ".txt"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes
+                saveFileDialog.Filter = "Text documents (*.txt)|*.txt"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     'use Export Manager
-                    sw = m_exportManager.AppInfo.m_commonWindows.CreateStatusWindow()
-                    sebw = New System.ComponentModel.BackgroundWorker()
-                    sw.Owner = m_ownerWindow
-                    sw.SetText("Exporting page to a TXT document")
-                    sw.Show()
-                    'sw  is Status Window
-                    strFileName = choofdlg.FileName
+                    statusWindow = m_exportManager.AppInfo.m_commonWindows.CreateStatusWindow()
+                    exportWorker = New System.ComponentModel.BackgroundWorker()
+                    statusWindow.Owner = m_ownerWindow
+                    statusWindow.SetText("Exporting page to a TXT document")
+                    statusWindow.Show()
+                    strFileName = saveFileDialog.FileName
                     args(0) = "ExportPageToTXT"
                     args(1) = strFileName
                     ' The WebView itself is passed instead of its URL.
                     args(2) = wv
-                    sebw.RunWorkerAsync(args)
+                    exportWorker.RunWorkerAsync(args)
                     ' A countdown from 10 with a one-second tick covers about ten seconds.
                     intSecondsLeftForExportingPageToTXT = 10
-                    ItsTimer.Interval = New TimeSpan(0, 0, 1)
-                    ItsTimer.IsEnabled = True
+                    timeoutTimer.Interval = New TimeSpan(0, 0, 1)
+                    timeoutTimer.IsEnabled = True
                     GoToCheckResultOfExportingToTXT = True
-                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    GlobalVariables.g_s_Folder_Quotes = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     Return
                 End If
             ElseIf strTask = "SaveSelectionAsPDFDocument" Then
@@ -305,21 +299,21 @@ Public Class ExportSelectionAsPDF
             ElseIf strTask = "MakeScreenshot" Then
                 ' Screenshots run on this thread with no worker or result flag, and use their own
                 ' remembered folder.
-                Dim choofdlg As New Microsoft.Win32.SaveFileDialog()
-                choofdlg.FileName = MakeAValidFileName(wv.Title) & ".bmp"
-                choofdlg.DefaultExt = ".bmp"
-                choofdlg.InitialDirectory = GlobalVariables.g_s_Folder_My_Screenshots
-                choofdlg.Filter = "Bitmap files (*.bmp)|*.bmp"
-                Dim choofdlgResult As Boolean
+                Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
+                saveFileDialog.FileName = MakeAValidFileName(wv.Title) & ".bmp"
+                saveFileDialog.DefaultExt = ".bmp"
+                saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_My_Screenshots
+                saveFileDialog.Filter = "Bitmap files (*.bmp)|*.bmp"
+                Dim result As Boolean
                 Try
-                    choofdlgResult = choofdlg.ShowDialog
+                    result = saveFileDialog.ShowDialog
                 Catch ex As Exception
                     MsgBox("Message: " & ex.Message, MsgBoxStyle.Exclamation)
                 End Try
-                If choofdlgResult = True Then
+                If result = True Then
                     PlaySound(m_exportManager.AppInfo.ExeDir & "\Shutter-01.wav")
-                    strFileName = choofdlg.FileName
-                    GlobalVariables.g_s_Folder_My_Screenshots = System.IO.Path.GetDirectoryName(choofdlg.FileName)
+                    strFileName = saveFileDialog.FileName
+                    GlobalVariables.g_s_Folder_My_Screenshots = System.IO.Path.GetDirectoryName(saveFileDialog.FileName)
                     Try
                         Dim wvRect As Win32.RECT
                         ' GetWindowRect gives screen coordinates. For example, Left 100, Right

@@ -280,7 +280,7 @@ Public Module Win32
 
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
     Public Structure SecurityAttributes
-        Public nLegnth As UInteger
+        Public nLength As UInteger
         Public lpSecurityDescriptor As Int32
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.Bool)>
         Public bInheritHandle As Boolean
