@@ -99,7 +99,7 @@ Partial Public Class Application
 	End Sub
 
 	Private Sub InitApp()
-		Dim ex As New Exception
+		Dim ex As Exception = Nothing
 
 		If m_useEOWP Then
 			EO.Base.Runtime.EnableEOWP = True
@@ -128,8 +128,6 @@ Partial Public Class Application
 		GlobalVariables.ReadSettingsFromDatabase(False)
 
 		GlobalVariables.g_boSuppressAds = GlobalVariables.g_bo_Enable_Ads_Suppressor_From_Beginning
-
-		ex = New Exception
 
 		Dim version As String
 		version = GetUrlSource("http://updates.example/files/Version_For_User_Agent.txt", ex)
@@ -234,9 +232,7 @@ Partial Public Class Application
 
 	Shared Sub WriteBooleanOptionToDatabase(ByVal value As Boolean, ByVal optionName As String)
 		Dim db As New clsDB
-		Dim nRet As Integer
-
-		nRet = db.Update("UPDATE OPTIONS SET " & optionName & " = " & value.ToString() & ";")
+		db.Update("UPDATE OPTIONS SET " & optionName & " = " & value.ToString() & ";")
 	End Sub
 
 	Sub InstallMeOnStartUp()

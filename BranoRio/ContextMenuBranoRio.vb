@@ -42,7 +42,6 @@ Public Class ContextMenuBranoRio
 
     Private Sub AddOpenFolderWithSavedPagesMenuItem(ByVal menu As ContextMenu)
         Dim item As New MenuItem
-        item = New MenuItem()
         item.Header = "Open folder with Saved Pages"
         AddHandler item.Click, AddressOf Me.MenuOpenSavedPagesFolderClick
         Me.AssignIconToMenuItem(item, "3 Open group.ico")

@@ -57,9 +57,8 @@ Partial Public Class GoogleTranslateWindow
             m_webControl.WebView.LoadUrl(strUrl)
             m_destLanguage = destLanguageTwoLetters
 
-            Dim targetURL As String = "translate.google.com/#auto/" & destLanguageTwoLetters & "/"
             m_srcText = text
-            m_targetURL = targetURL
+            m_targetURL = "translate.google.com/#auto/" & destLanguageTwoLetters & "/"
 
             Title = "-> " & destLanguage
         End If

@@ -427,7 +427,7 @@ Public Class PipeClient
         Dim dwWritten As System.UInt32 = 0
         Dim encoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding(True)
         Dim messageBuffer As Byte() = encoding.GetBytes(message)
-        Dim success As Boolean = Win32.WriteFile(m_hPipe, messageBuffer, CType(messageBuffer.Length, UInteger), dwWritten, 0)
+        Win32.WriteFile(m_hPipe, messageBuffer, CType(messageBuffer.Length, UInteger), dwWritten, 0)
     End Sub
 
 End Class

@@ -433,7 +433,7 @@ Partial Public Class OptionsWindow
 
             Dim SendKeysThreadStart As New ParameterizedThreadStart(AddressOf SendKeysThread) 'ParameterizedThreadStart is to inform the new thread that it will receive parametar when the new thread is started
             Dim SendKeysThreadObject As New Thread(SendKeysThreadStart)
-            SendKeysThreadObject.Start(CInt(mode))
+            SendKeysThreadObject.Start(mode)
         End If
     End Sub
 
@@ -457,7 +457,6 @@ Partial Public Class OptionsWindow
             Const str As String = MessageShowOptions
             .dwData = &H20
             .lpData = CUInt(CInt(Marshal.StringToHGlobalUni(str)))
-            Dim x As String = Marshal.PtrToStringUni(.lpData)
             ' The byte count takes in the null terminator, for example (11 + 1) × 2 = 24 bytes for
             ' "ShowOptions".
             .cbData = CUInt(((str.Length + 1) * Marshal.SystemDefaultCharSize))
@@ -467,13 +466,9 @@ Partial Public Class OptionsWindow
         Marshal.StructureToPtr(cds, cdsBuffer, True)
 
         Dim wndHelper As WindowInteropHelper = New WindowInteropHelper(Me)
-        If wndHelper.Handle <> IntPtr.Zero Then
-        End If
-
         ' SendMessage waits until the other instance has handled WM_COPYDATA. Only after that does
         ' Window_Loaded shut this instance down.
-        Dim result As Int32 = Win32.SendMessage(hwnd, Win32.WM_COPYDATA, wndHelper.Handle, cdsBuffer)
-        result = result
+        Win32.SendMessage(hwnd, Win32.WM_COPYDATA, wndHelper.Handle, cdsBuffer)
     End Sub
 
     Private Function ReadClipboardInLoop(ByRef text As String) As Boolean
@@ -594,8 +589,7 @@ Partial Public Class OptionsWindow
     End Sub
 
     Private Sub ShowSearchEngines()
-        Dim cmd As OleDbCommand = Nothing
-        cmd = New OleDbCommand
+        Dim cmd As New OleDbCommand
         Dim oConnection As New OleDbConnection(GlobalVariables.g_con_string)
         oConnection.Open()
         cmd.Connection = oConnection
@@ -655,7 +649,7 @@ Partial Public Class OptionsWindow
     Public Sub Display()
         If Not IsVisible Then Show()
         WindowState = WindowState.Normal
-        Win32.SetForegroundWindow(CInt((New WindowInteropHelper(Me)).Handle))
+        Win32.SetForegroundWindow((New WindowInteropHelper(Me)).Handle)
     End Sub
 
     Public Sub BringToFront()

@@ -300,11 +300,8 @@ Public Class ReferencesWindow
 
     Private Function TranslateByGoogleSite(ByVal text As String) As String
         Dim src = "en"
-        Dim ci = Threading.Thread.CurrentThread.CurrentCulture
         Dim dst = m_optionsWindow.DestinationLanguageTwoLetters
 
-        Dim CALL_URL = ""
-        CALL_URL = "https://translation.googleapis.com/language/translate/v2"
         Dim LOOKUP_URL As String = "https://www.googleapis.com/language/translate/v2?key={0}&source={1}&target={2}&q={3}"
 
         Dim API_KEY = ""
@@ -335,8 +332,7 @@ Public Class ReferencesWindow
             Using Response As HttpWebResponse = request.GetResponse()
                 If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
                     Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                        Dim jsonString = reader.ReadToEnd
-                        Dim str = jsonString
+                        Dim str = reader.ReadToEnd
                         If SkipSymbolsIfPossible(str, """translatedText""") Then
                             If SkipSymbolsIfPossible(str, ":") Then
                                 If SkipSymbolsIfPossible(str, """") Then
@@ -359,11 +355,8 @@ Public Class ReferencesWindow
     Private Function TranslateByGoogleAPIV2(ByVal text As String) As String
         Dim src = "en"
         Dim ci = Threading.Thread.CurrentThread.CurrentCulture
-        Dim dst = ci.ToString
-        dst = ci.TwoLetterISOLanguageName
+        Dim dst = ci.TwoLetterISOLanguageName
 
-        Dim CALL_URL = ""
-        CALL_URL = "https://translation.googleapis.com/language/translate/v2"
         Dim LOOKUP_URL As String = "https://www.googleapis.com/language/translate/v2?key={0}&source={1}&target={2}&q={3}"
 
         Dim API_KEY = ""
@@ -394,8 +387,7 @@ Public Class ReferencesWindow
             Using Response As HttpWebResponse = request.GetResponse()
                 If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
                     Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                        Dim jsonString = reader.ReadToEnd
-                        Dim str = jsonString
+                        Dim str = reader.ReadToEnd
                         If SkipSymbolsIfPossible(str, """translatedText""") Then
                             If SkipSymbolsIfPossible(str, ":") Then
                                 If SkipSymbolsIfPossible(str, """") Then
@@ -468,15 +460,13 @@ Public Class ReferencesWindow
     Private Function TranslateByBabylon(ByVal text As String) As String
         Dim src = ""
         Dim ci = Threading.Thread.CurrentThread.CurrentCulture
-        Dim dst = ci.ToString
-        dst = ci.TwoLetterISOLanguageName
+        Dim dst = ci.TwoLetterISOLanguageName
         If ci.IetfLanguageTag.ToLower = "zh-cn" Then
             dst = "zh-CN"
         End If
 
         Dim CALL_URL As String = "http://translation.babylon-software.com/translate/babylon.php?v=1.0&q={0}&langpair={1}&callback=babylonTranslator.callback&context=babylon.0.7._babylon_api_response"
 
-        Dim API_KEY = ""
         Dim constructedURL = String.Format(CALL_URL, Uri.EscapeDataString(text), GetBabylonLongPair(src, dst))
 
         Dim requestStream As Stream = Nothing
@@ -504,8 +494,7 @@ Public Class ReferencesWindow
             Using Response As HttpWebResponse = request.GetResponse()
                 If (Response.StatusCode = HttpStatusCode.OK) And (request IsNot Nothing) Then
                     Using reader As StreamReader = New StreamReader(Response.GetResponseStream(), Encoding.UTF8)
-                        Dim jsonString = reader.ReadToEnd
-                        Dim str = jsonString
+                        Dim str = reader.ReadToEnd
                         If SkipSymbolsIfPossible(str, """translatedText""") Then
                             If SkipSymbolsIfPossible(str, ":") Then
                                 If SkipSymbolsIfPossible(str, """") Then
@@ -537,10 +526,7 @@ Public Class ReferencesWindow
                 If text.Length >= 4 Then
                     Dim utf8code = HexStringToInt(text.Substring(0, 4))
 
-                    Dim chari(1) As Char
-
-                    chari(0) = ChrW(utf8code)
-                    newtext = newtext + chari(0)
+                    newtext = newtext + ChrW(utf8code)
                     text = text.Substring(4)
                 End If
             End While

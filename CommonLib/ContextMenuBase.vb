@@ -56,7 +56,6 @@ Public MustInherit Class ContextMenuBase
         closeMenuItem.Header = UserMessages.Close
         AssignIconToMenuItem(closeMenuItem, "31 Close.ico")
         AddHandler closeMenuItem.Click, AddressOf MenuCloseClick
-        Dim closeCmd As New RoutedCommand()
         menu.Items.Add(closeMenuItem)
     End Sub
 
@@ -83,7 +82,6 @@ Public MustInherit Class ContextMenuBase
     ''' </summary>
     Protected Sub AddSavePageMenuItem(ByVal menu As ContextMenu)
         Dim savePageAsMenu As New MenuItem()
-        savePageAsMenu = New MenuItem()
         savePageAsMenu.Header = UserMessages.SavePageAs
         AssignIconToMenuItem(savePageAsMenu, "export fullpage.ico")
         Dim savePageAsPDFMenu As New MenuItem()
@@ -115,7 +113,6 @@ Public MustInherit Class ContextMenuBase
 
     Protected Sub AddSaveSelectionMenuItem(ByVal menu As ContextMenu)
         Dim saveSelectionMenu As New MenuItem()
-        saveSelectionMenu = New MenuItem()
         saveSelectionMenu.Header = UserMessages.SaveSelectionAs
         AssignIconToMenuItem(saveSelectionMenu, "export selection.ico")
         Dim saveSelectionAsPDFMenu As New MenuItem()

@@ -26,7 +26,6 @@ Public Class ExportSelectionAsHTML
             Return
         End If
         Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog()
-        saveFileDialog = New Microsoft.Win32.SaveFileDialog
         saveFileDialog.FileName = MakeAValidFileName(m_webView.Title) & ".html"
         saveFileDialog.DefaultExt = ".html"
         saveFileDialog.InitialDirectory = GlobalVariables.g_s_Folder_Quotes

@@ -146,7 +146,6 @@ Public Class GlobalVariables
     ''' only in memory.
     ''' </summary>
     Public Shared Sub SaveSettingsToDatabase()
-        Dim e As Exception = Nothing
         Dim db As New clsDB
 
         ' A Boolean concatenated into the statement becomes the text True or False.

@@ -8,24 +8,13 @@ Imports EO.Base
 ''' </summary>
 Public Class WebControlEx
     Inherits EO.Wpf.WebControl
-    '*****************************************************************************************
-    'Type of Data Members:  1) Private
 
-    'Type of Methods:       1)Delegates to Handle Events - defined
-    '                       2)Properties - defined
-    '                       3)Private     - defined
-    '                       4)Events Publisher - defined
-    '                       5)Events Listeners - defined
-    '                       6)Callbacks - defined
-
-    '*****************************************************************************************
-
-    '_____________________________Delegates to Handle Events in Client - Defined
+    '_____________________________Delegates to Handle Events in Client
 
     Public Event DOMIsReady(webView As EO.WebBrowser.WebView)
     Public Event DOMIsReadyEx(webControl As WebControlEx)
 
-    '_____________________________Properties - Defined
+    '_____________________________Properties
 
     Private m_domain As String = ""
 
@@ -52,7 +41,7 @@ Public Class WebControlEx
     End Property
 
 
-    '_____________________________Callbacks - Defined
+    '_____________________________Callbacks
 
     Private m_getDomainScriptCall As EO.WebBrowser.ScriptCall
 
@@ -66,7 +55,7 @@ Public Class WebControlEx
         End If
     End Sub
 
-    '_____________________________Private - Defined
+    '_____________________________Private
 
     Private Sub AttachEvents(targetView As EO.WebBrowser.WebView)
         If targetView Is Nothing = False Then

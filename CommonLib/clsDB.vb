@@ -129,7 +129,6 @@ Public Class clsDB
    Private Function UpdateDeleteByQuery(ByVal strSQL As String) As Integer
 
       Dim oleConn As OleDbConnection = Nothing
-      Dim obj As Object = Nothing
       Dim iRet As Integer = 0
 
       Try
